@@ -72,7 +72,7 @@ Partial Public Class ManualCommandManager
         ' Only the hex path can give Nothing, which counts as malformed: the command is logged as
         ' a warning and not written.
         If IsNothing(bytCmd) Then
-            Dim sb As New Text.StringBuilder
+            Dim sb As New StringBuilder
             With sb
                 .AppendLine()
                 .Append("Command: ").Append(ControlChars.Quote).Append(aCommand). _

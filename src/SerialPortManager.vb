@@ -420,7 +420,6 @@ Public Class SerialPortManager
                  "for the LanreTix controllers.")> _
     Private Sub SetPortAttributesToDefault()
 
-        SP.DiscardNull = False
         SP.DtrEnable = False
         ' Opening always resets the handshake to None, whatever cbxHandshake shows, so a handshake
         ' picked before opening does not survive OpenPort.
@@ -430,7 +429,6 @@ Public Class SerialPortManager
         ' &HFFFFFFFF is the Integer -1, which is SerialPort.InfiniteTimeout, so a read or write
         ' waits without limit.
         SP.ReadTimeout = &HFFFFFFFF
-        SP.ReceivedBytesThreshold = 1
         SP.RtsEnable = False
         SP.StopBits = IO.Ports.StopBits.One
         SP.WriteBufferSize = 18544
