@@ -149,7 +149,8 @@ Partial Public Class ControllerManager
 #Region "Methods"
 
     ''' <summary>
-    ''' Stop starts disabled. It is enabled only while a file download is being prepared and sent.
+    ''' Stop starts disabled. It is enabled while a file download is being prepared and while its
+    ''' commands go out.
     ''' </summary>
     Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
         MyBase.OnLoad(e)
@@ -589,12 +590,13 @@ Partial Public Class ControllerManager
     End Sub
 
     ''' <summary>
-    ''' MyDCM's lock only sets the local flag. It is not passed to the form through
-    ''' PublishLockControls.
+    ''' MyDCM's lock sets the local flag and enables Stop while it holds. It is not passed to
+    ''' the form through PublishLockControls.
     ''' </summary>
     Protected Sub MyDCM_LockControls(ByVal sender As Object, ByVal e As LockControlsEventArgs) Handles MyDCM.LockControls
 
         _LockControls = e.Lock
+        btnTerminate.Enabled = e.Lock
 
     End Sub
 

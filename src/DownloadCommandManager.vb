@@ -153,6 +153,7 @@ Public Class DownloadCommandManager
         End If
 
         ' Send the command. The Velociraptor form will handle it from here.
+        LockControlsNow(True)
         SendManualCommandNow(e.Command)
 
         ' DIY if not doing command verification.
@@ -196,6 +197,7 @@ Public Class DownloadCommandManager
             SB.AppendLine()
             SB.Append("Response 6E received.").Append(" Download terminated at ").Append(EndTime).AppendLine(".")
             DisplayMessageNow(SB.ToString, MessageClass.MessageTypes.Warning)
+            LockControlsNow(False)
         End If
     End Sub
 
@@ -216,6 +218,7 @@ Public Class DownloadCommandManager
 
             ' Send blank feedback information.
             SendFeedbackNow(String.Empty)
+            LockControlsNow(False)
 
         Else
 
@@ -241,6 +244,7 @@ Public Class DownloadCommandManager
                 End With
 
                 DisplayMessageNow(SB.ToString, MessageClass.MessageTypes.Normal)
+                LockControlsNow(False)
 
             ElseIf CommandIndex > Commands.Count Then
                 ' This we ignore. Maybe there was an unaddressed error.
@@ -273,6 +277,7 @@ Public Class DownloadCommandManager
             Dim SB As New Text.StringBuilder
             SB.AppendLine().Append("No response from controller.").Append(" Download terminated at ").Append(EndTime).AppendLine(".")
             DisplayMessageNow(SB.ToString, MessageClass.MessageTypes.Warning)
+            LockControlsNow(False)
 
         End If
 
