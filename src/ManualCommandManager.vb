@@ -43,16 +43,14 @@ Partial Public Class ManualCommandManager
         ' Locked or closed, the click neither stores nor sends the command.
         If Not IsOpen() Then Exit Sub
         If Not cbxManualCommand.Items.Contains(cbxManualCommand.Text) Then 'add string to list if it doesn't already exist in Items.
-            ' Drops the oldest entry first, so the list never exceeds nine.
+            ' Drops the oldest entry first, so the list never exceeds nine. The typed text is kept
+            ' first, since Mono's combo box takes the selected item's text when an item is removed.
+            Dim NewCommand As String = cbxManualCommand.Text
             If cbxManualCommand.Items.Count >= 9 Then cbxManualCommand.Items.RemoveAt(0)
-            cbxManualCommand.Items.Add(Me.cbxManualCommand.Text)
+            cbxManualCommand.Items.Add(NewCommand)
             cbxManualCommand.SelectedIndex = cbxManualCommand.Items.Count - 1
-            ' ReDim Preserve on a property reads it and writes it back, so this also stores the
-            ' default array when nothing was saved.
-            If cbxManualCommand.SelectedIndex >= b.ManualCommands.Count Then
-                ReDim Preserve b.ManualCommands(cbxManualCommand.SelectedIndex)
-            End If
-            b.ManualCommands(b.ManualCommands.Count - 1) = cbxManualCommand.Text
+            ' The saved history is the list as it now stands, so the oldest entry leaves it too.
+            b.ManualCommands = cbxManualCommand.Items.Cast(Of String).ToArray
             b.Save()
         End If
         ' A repeated command is sent but not moved in the list; this button always sends as hex.
