@@ -22,7 +22,7 @@ packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages:
 console="${packages%/}/nunit.consolerunner/3.16.3/tools/nunit3-console.exe"
 log=$(mktemp)
 status=0
-HOME=$(mktemp -d) LD_PRELOAD="$PWD/stubs/bin/ptyioctl.so" xvfb-run -a -s "-screen 0 1024x768x24" \
+HOME=$(mktemp -d) LD_PRELOAD="$PWD/stubs/bin/ptyioctl.so" timeout 1500 xvfb-run -a -s "-screen 0 1024x768x24" \
     mono "$console" tests/bin/Debug/net48/Velociraptor2015.Tests.dll --noresult 2>&1 | tee "$log" || status=$?
 sed -n 's/.*Test Count: [0-9]*, Passed: \([0-9]*\), Failed: \([0-9]*\).*/\1 passed, \2 failed/p' "$log"
 exit $status

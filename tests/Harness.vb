@@ -55,7 +55,9 @@ Friend Class Line
     ''' </summary>
     Public Sub New(Optional Script As String = Nothing)
         If Script Is Nothing Then Script = "mono '" & Path.Combine(Here, "ControllerStandIn.exe") & "' 2>>$LOG"
-        Dim Info As New ProcessStartInfo("socat", "pty,raw,echo=0,link=" & PortName & " SYSTEM:""" & Script.Replace("""", "\""") & """") With {.UseShellExecute = False}
+        Dim ScriptFile As String = Path.GetTempFileName()
+        File.WriteAllText(ScriptFile, Script)
+        Dim Info As New ProcessStartInfo("socat", "pty,raw,echo=0,link=" & PortName & " EXEC:""sh " & ScriptFile & """") With {.UseShellExecute = False}
         Info.EnvironmentVariables("LOG") = LogFile
         Socat = Process.Start(Info)
         PumpUntil(Function() File.Exists(PortName))
@@ -89,7 +91,17 @@ Friend Class Master
     Public ReadOnly Form As New MainForm
     Public ReadOnly Control As SerialPortMaster = CType(Form.Controls(0), SerialPortMaster)
 
+    ''' <summary>
+    ''' Without a Name the control starts from no saved settings: Mono's settings provider ignores
+    ''' SettingsKey, so every name shares the test domain's settings file, which is removed first.
+    ''' </summary>
     Public Sub New(Optional Name As String = Nothing, Optional Setup As Action(Of SerialPortMaster) = Nothing)
+        Dim Folder As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
+        If Name Is Nothing AndAlso Directory.Exists(Folder) Then
+            For Each Saved As String In Directory.GetFiles(Folder, "user.config", SearchOption.AllDirectories)
+                If Saved.Contains("/domain-") Then File.Delete(Saved)
+            Next
+        End If
         Control.Name = If(Name, Guid.NewGuid().ToString("N"))
         If Setup IsNot Nothing Then Setup(Control)
         Form.Show()
