@@ -121,7 +121,7 @@ Public Class PortTests
             Assert.That(Rules.ToBytes("ZZ"), Iz.Null)
             Assert.That(Rules.ToText("48 69"), Iz.EqualTo("HI"))
             Assert.That(Rules.ToText("486"), Iz.Null)
-            Assert.That(Dialogs.Seen, Iz.EqualTo({"Invalid Hex format: Invalid Hex format." & vbCrLf}).Or.EqualTo({"Invalid Hex format: Invalid Hex format." & vbLf}))
+            Assert.That(Dialogs.Seen, Iz.EqualTo({"Invalid Hex format: Invalid Hex format." & vbLf}))
             Assert.Throws(Of FormatException)(Sub() Rules.ToText("ZZ"))
             Assert.That(Rules.ToHex("Hi" & ChrW(&HE9)), Iz.EqualTo("48 69 3F "))
         End Using
