@@ -128,6 +128,7 @@ Public Class DownloadTests
             Master.Click("btnDownloadExcel")
             Master.Click("btnDownloadExcel")
             Assert.That(PumpUntil(Function() Line.Received.Contains("48 45 4C 4C 4F")), Line.Received)
+            Assert.That(Lines(Line), Iz.EqualTo({"48 45 4C 4C 4F"}))
             Assert.That(Dialogs.Seen(1), Iz.EqualTo("Error Downloading from file: RAW DATA is missing from the first cell." & vbLf))
         End Using
     End Sub
