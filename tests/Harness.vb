@@ -54,14 +54,16 @@ Friend Class Line
     ''' standard input and output are the line; it may write what it reads to $LOG.
     ''' </summary>
     Public Sub New(Optional Script As String = Nothing)
-        If Script Is Nothing Then Script = "mono '" & Path.Combine(Here, "ControllerStandIn.exe") & "' 2>>$LOG"
+        Dim StandIn As Boolean = Script Is Nothing
+        If StandIn Then Script = "mono '" & Path.Combine(Here, "ControllerStandIn.exe") & "' 2>>$LOG"
         Dim ScriptFile As String = Path.GetTempFileName()
         File.WriteAllText(ScriptFile, Script)
         Dim Info As New ProcessStartInfo("socat", "pty,raw,echo=0,link=" & PortName & " EXEC:""sh " & ScriptFile & """") With {.UseShellExecute = False}
         Info.EnvironmentVariables("LOG") = LogFile
         Socat = Process.Start(Info)
         PumpUntil(Function() File.Exists(PortName))
-        Threading.Thread.Sleep(1000)
+        ' Mono takes a moment to start the stand-in, longer than the program waits for a call's answer.
+        If StandIn Then Threading.Thread.Sleep(1000)
     End Sub
 
     ''' <summary>
@@ -82,8 +84,8 @@ Friend Class Line
 End Class
 
 ''' <summary>
-''' A MainForm as the program starts it, shown, with its SerialPortMaster renamed so that each test
-''' keeps its own saved settings.
+''' A MainForm as the program starts it, shown, with its SerialPortMaster given a new Name unless a
+''' test reloads one by its Name.
 ''' </summary>
 Friend Class Master
     Implements IDisposable
