@@ -236,7 +236,7 @@ Public Class DownloadCommandManager
 
                 Dim SB As New Text.StringBuilder
                 With SB
-                    .Append(ControlChars.Cr).Append("Download completed at ").Append(EndTime)
+                    .Append(ControlChars.CrLf).Append("Download completed at ").Append(EndTime)
                     ' Only the minute, second and millisecond parts are shown: 1 h 2 m 3.5 s
                     ' prints as 2m 3s 500ms.
                     .Append(". Download time: ").Append(DLTime.Minutes).Append("m ")

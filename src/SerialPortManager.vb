@@ -776,7 +776,7 @@ Public Class SerialPortManager
 
             If Command Then
                 Message = MessageClass.MessageTypes.Command
-                DisplayMessage(vbCr, Message)
+                DisplayMessage(vbCrLf, Message)
                 ' A Nothing array throws here and, through DisplayErrorMessage, raises
                 ' CloseProgram.
                 SP.Write(OutgoingData, 0, OutgoingData.Count)
@@ -790,10 +790,10 @@ Public Class SerialPortManager
                 End If
             End If
 
-            ' A command is always echoed, but its closing carriage return appears only when
+            ' A command is always echoed, but its closing line break appears only when
             ' transmitted display is on.
             If btnDisplayTransmitted.Checked Then
-                DisplayMessage(vbCr, Message)
+                DisplayMessage(vbCrLf, Message)
             End If
 
         Catch ex As Exception

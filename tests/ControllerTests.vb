@@ -10,6 +10,7 @@ Public Class ControllerTests
             Master.Click("btnCall")
             Assert.That(PumpUntil(Function() Tip() = "Controller is responding."), Tip())
             Assert.That(Locks, Iz.EqualTo({False}))
+            Assert.That(Master.Display.Lines, Has.Some.StartsWith("01 "), Master.Display.Text)
             Master.Click("btnOpenClosePort")
             Master.Open(Silent)
             Master.Click("btnCall")
