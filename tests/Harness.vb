@@ -80,6 +80,8 @@ Friend Class Line
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not Socat.HasExited Then Socat.Kill()
         Socat.WaitForExit()
+        ' Kill is SIGKILL, so socat leaves its link behind.
+        File.Delete(PortName)
     End Sub
 End Class
 
