@@ -30,6 +30,10 @@ Public Class DownloadCommandManager
     ''' True once a 61 has arrived for the command last sent. It is cleared before each send.
     ''' </summary>
     Private Got61Flag As Boolean
+    ''' <summary>
+    ''' True while the first command's handler sends the rest of the list with checking off.
+    ''' </summary>
+    Private Stepping As Boolean
 
     ' Waiting periods for reply to 61 code.
     Private WithEvents ReplyWaitTimer As New Timer
@@ -141,14 +145,16 @@ Public Class DownloadCommandManager
 
     ''' <summary>
     ''' Got61Flag is cleared before sending, so a 61 raised during the send still counts. With
-    ''' checking off, this calls AdvanceToNextCommand again, so the whole list goes out in one
-    ''' nested call chain.
+    ''' checking off, the first command's handler sends the rest of the list in a loop, so the
+    ''' stack does not grow with the list.
     ''' </summary>
     Private Sub Handle_GoToNextCommand(ByVal sender As Object, ByVal e As GoToNextCommandEventArgs) Handles Me.GoToNextCommand
 
         ' Get ready to wait for the 61 response.
         If _VerifyCommands Then
             Got61Flag = False
+            ' Start alone does not restart a running timer, so each command gets the whole wait.
+            ReplyWaitTimer.Stop()
             ReplyWaitTimer.Start()
         End If
 
@@ -157,27 +163,36 @@ Public Class DownloadCommandManager
         SendManualCommandNow(e.Command)
 
         ' DIY if not doing command verification.
-        If Not _VerifyCommands Then AdvanceToNextCommand()
+        If Not _VerifyCommands AndAlso Not Stepping Then
+            Stepping = True
+            Do
+                AdvanceToNextCommand()
+            Loop While CommandIndex < Commands.Count AndAlso Not _TerminateDownload
+            Stepping = False
+        End If
 
     End Sub
 
     ''' <summary>
-    ''' Keeps the timer running, so the next tick moves on to the following command.
+    ''' Restarts the timer, so the next tick moves on to the following command. The timer stops
+    ''' wherever a download ends, so a late 61 after that is ignored.
     ''' </summary>
     Private Sub Handle_Got61(ByVal sender As Object, ByVal e As Got61EventArgs) Handles Me.Got61
-        If _VerifyCommands Then
+        If _VerifyCommands AndAlso ReplyWaitTimer.Enabled Then
             Got61Flag = True
+            ReplyWaitTimer.Stop()
             ReplyWaitTimer.Start()
         End If
     End Sub
 
     ''' <summary>
-    ''' A 79 moves on at once, without waiting for a timer tick.
+    ''' A 79 moves on at once, without waiting for a timer tick. Like a 61, it is ignored once the
+    ''' download has ended.
     ''' </summary>
     Private Sub Handle_Got79(ByVal sender As Object, ByVal e As Got79EventArgs) Handles Me.Got79
 
         ' Send the next command.
-        If _VerifyCommands Then
+        If _VerifyCommands AndAlso ReplyWaitTimer.Enabled Then
             AdvanceToNextCommand()
         End If
 

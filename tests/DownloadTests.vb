@@ -55,13 +55,17 @@ Public Class DownloadTests
 
     <Test>
     Public Sub CommandCheckButtonSkipsTheCallAndTheVerification()
-        Dim FileName As String = NewFile("RAW DATA", "41", "42")
+        Dim FileName As String = NewFile("RAW DATA", "41", "42", "43")
         Using Line As New Line("cat >$LOG"), Master As New Master(), Dialogs As New Dialogs(FileName)
+            Dim Depths As New Dictionary(Of String, Integer)
+            AddHandler Master.Display.TextChanged, Sub() Depths(Master.Display.Text.Substring(Master.Display.TextLength - 3)) = New Diagnostics.StackTrace().FrameCount
             Master.Open(Line)
             Master.Click("btnCommandCheck")
             Master.Click("btnDownloadTextFile")
             Assert.That(Master.Shows(Completed), Master.Display.Text)
-            Assert.That(PumpUntil(Function() Line.Received = "AB"), Line.Received)
+            Assert.That(PumpUntil(Function() Line.Received = "ABC"), Line.Received)
+            ' The stack does not grow with the list: the third command goes out as deep as the second.
+            Assert.That(Depths("43 "), Iz.EqualTo(Depths("42 ")))
             Assert.That(Dialogs.Seen, Iz.EqualTo({"Please select a text file: "}))
         End Using
     End Sub
@@ -70,13 +74,18 @@ Public Class DownloadTests
     Public Sub VerifiedDownloadStopsOn6EOrSilence()
         Dim FileName As String = NewFile("RAW DATA", "41", "42", "43")
         Dim AnswersCallAndFirst As String = Line.ReadOne & "printf a; " & Line.ReadOne & "printf a; sleep 0.05; printf y; "
-        Using Answers6E As New Line(AnswersCallAndFirst & Line.ReadOne & "printf n; cat >$LOG"),
-              AnswersNothing As New Line(AnswersCallAndFirst & "cat >$LOG"),
-              Master As New Master(), Dialogs As New Dialogs(FileName, FileName)
+        ' The last two commands are answered 120 ms late: the third one's answer comes after the
+        ' first one's wait would have run out.
+        Dim Slowly As String = Line.ReadOne & "sleep 0.12; printf a; sleep 0.01; printf y; "
+        ' Each halt is followed by a late 61, which does not take the download on.
+        Using Answers6E As New Line(AnswersCallAndFirst & Line.ReadOne & "printf n; sleep 0.3; printf a; cat >$LOG"),
+              AnswersNothing As New Line(AnswersCallAndFirst & Line.ReadOne & "sleep 0.4; printf a; cat >$LOG"),
+              AnswersSlowly As New Line(Line.ReadOne & "printf a; " & Line.ReadOne & "printf a; sleep 0.01; printf y; " & Slowly & Slowly & "cat >/dev/null"),
+              Master As New Master(), Dialogs As New Dialogs(FileName, FileName, FileName)
             Master.Open(Answers6E)
             Master.Click("btnDownloadTextFile")
             Assert.That(Master.Shows("Response 6E received. Download terminated at "), Master.Display.Text)
-            Pump(400)
+            Pump(800)
             Assert.That(Answers6E.Received, Iz.Empty)
             Assert.That(Master.Item("btnTerminate").Enabled, Iz.False)
             Master.Click("btnCall")
@@ -87,8 +96,13 @@ Public Class DownloadTests
             Assert.That(Master.Shows("No response from controller. Download terminated at "), Master.Display.Text)
             Assert.That(Master.Item("btnTerminate").Enabled, Iz.False)
             Assert.That(Master.Display.Text, Does.Not.Contain(Completed))
+            Pump(800)
             Master.Click("btnCall")
-            Assert.That(PumpUntil(Function() AnswersNothing.Received = "B" & ChrW(1)), AnswersNothing.Received)
+            Assert.That(PumpUntil(Function() AnswersNothing.Received = ChrW(1)), AnswersNothing.Received)
+            Master.Click("btnOpenClosePort")
+            Master.Open(AnswersSlowly)
+            Master.Click("btnDownloadTextFile")
+            Assert.That(Master.Shows(Completed), Master.Display.Text)
         End Using
     End Sub
 
