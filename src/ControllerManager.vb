@@ -189,12 +189,13 @@ Partial Public Class ControllerManager
                 ActiveCommand = Commands.None
                 lblQMessage.Text = String.Empty
 
-            ' A query reply may arrive in several pieces. A piece containing "61" restarts
-            ' RecordedInput from that piece and stops QueryTimer; other pieces are appended. The
-            ' text is parsed only once "79" is present.
+            ' A query reply may arrive in several pieces. The first piece containing "61" restarts
+            ' RecordedInput from that piece and stops QueryTimer; other pieces are appended, a space
+            ' apart so that the digit pairs stay aligned. The text is parsed once a "79" follows the
+            ' "61".
             Case Commands.Query
                 'Start translating results.
-                If ReceivedData.Contains(_IAMHERE) Then
+                If Not ControllerHere AndAlso ReceivedData.Contains(_IAMHERE) Then
                     'Stop the timer.
                     QueryTimer.Stop()
                     'Controller is here.
@@ -207,17 +208,16 @@ Partial Public Class ControllerManager
                     RecordedInput = ReceivedData
                 Else
                     'Add to the hex string.
-                    RecordedInput += ReceivedData
+                    RecordedInput += " " & ReceivedData
                 End If
 
-                If RecordedInput.Contains(_COMMANDCOMPLETE) Then
+                If ControllerHere AndAlso RecordedInput.LastIndexOf(_COMMANDCOMPLETE) > RecordedInput.IndexOf(_IAMHERE) Then
                     'Find the hex string that is in between "..\x02 = 61.." and "..\x02 = 79".
                     Dim StartIndex As Integer = RecordedInput.IndexOf(_IAMHERE) + _IAMHERE.Count
                     ' StopIndex is a length, not an end index. For "61ABCD79", StartIndex is 0 + 2
-                    ' = 2 and StopIndex is 6 - 2 = 4, so "ABCD" is passed to Hex2Ascii2. Both
-                    ' searches take the first match in the whole recorded text, so the first "79"
-                    ' must lie at or after StartIndex.
-                    Dim StopIndex As Integer = RecordedInput.IndexOf(_COMMANDCOMPLETE) - StartIndex
+                    ' = 2 and StopIndex is 6 - 2 = 4, so "ABCD" is passed to Hex2Ascii2. The reply
+                    ' ends with the last "79", so a "61" or "79" in the text itself is kept.
+                    Dim StopIndex As Integer = RecordedInput.LastIndexOf(_COMMANDCOMPLETE) - StartIndex
                     QueryResults = Hex2Ascii2(RecordedInput.Substring(StartIndex, StopIndex))
                     'Reset recorded input.
                     RecordedInput = String.Empty
@@ -293,12 +293,12 @@ Partial Public Class ControllerManager
                 ActiveCommand = Commands.None
 
             ' Other is set by the public CallController for the host form. A reply with "61"
-            ' raises ContinueDownload(True, True). Any reply stops CallTimer, so one without "61"
-            ' raises nothing.
+            ' raises ContinueDownload(True, True). A reply without "61" leaves CallTimer running,
+            ' so its tick asks the user as if no reply had come.
             Case Commands.Other
-                ActiveCommand = Commands.None
-                CallTimer.Stop()
                 If ReceivedData.Contains(_IAMHERE) Then
+                    ActiveCommand = Commands.None
+                    CallTimer.Stop()
                     lblCallResult.Image = My.Resources.CheckYes
                     lblCallResult.ToolTipText = _CONTROLLERRESPONDS
                     ContinueDownloadNow(True, True)
@@ -382,6 +382,8 @@ Partial Public Class ControllerManager
         'The controller did not respond within the designated time.
         'Mark as not being here.
         CallTimer.Stop()
+        ' A late reply to this call must not open the file dialog again.
+        FirstTime = False
         lblCallResult.Image = My.Resources.CheckNo
         lblCallResult.ToolTipText = _CONTROLLERNOTRESPONDS
         lblQMessage.Text = String.Empty
@@ -493,16 +495,16 @@ Partial Public Class ControllerManager
     End Sub
 
     ''' <summary>
-    ''' ToggleVerifyCommands(False) turns command checking on, whatever the button shows. Only the
-    ''' "continue" answers in the timer tick turn it off again. CallTimer is started before the
-    ''' send, so its window also covers the write.
+    ''' Command checking is set back to what the button shows. Only the "continue" answers in the
+    ''' timer tick turn it off. CallTimer is started before the send, so its window also covers
+    ''' the write.
     ''' </summary>
     Private Sub CallController(ByVal Command As String)
 
         'Sending a call does not need to be verified though it is not desirable to have the serialportmanger change labels. 
         'DownloadCommandManager does not set VerifyCommand to false so you have to do it here.
 
-        ToggleVerifyCommands(False)
+        ToggleVerifyCommands(btnCommandCheck.Checked)
         'Controller is NOT here.
         ControllerHere = False
 
@@ -1041,10 +1043,10 @@ Partial Public Class ControllerManager
 
         'Connect to Excel.
         Dim ExcelApp As New Microsoft.Office.Interop.Excel.Application
-        ' Workbooks.Open runs before the Try, so an Open failure goes to the caller without the
-        ' Finally that closes the workbook and quits Excel.
-        Dim ExcelWb As Microsoft.Office.Interop.Excel.Workbook = ExcelApp.Workbooks.Open(FullFileName)
-        Dim ExcelWs As Microsoft.Office.Interop.Excel.Worksheet = ExcelWb.ActiveSheet
+        ' Workbooks.Open runs inside the Try, so an Open failure still reaches the Finally that
+        ' quits Excel.
+        Dim ExcelWb As Microsoft.Office.Interop.Excel.Workbook = Nothing
+        Dim ExcelWs As Microsoft.Office.Interop.Excel.Worksheet = Nothing
 
         'Get the size of the data.
         Dim CountR As Integer = 0
@@ -1052,6 +1054,8 @@ Partial Public Class ControllerManager
         ' DisplayAlerts is set to False here so that Close and Quit in Finally do not show
         ' prompts.
         Try
+            ExcelWb = ExcelApp.Workbooks.Open(FullFileName)
+            ExcelWs = ExcelWb.ActiveSheet
 
             'Supressing Alets
             ExcelApp.DisplayAlerts = False

@@ -44,11 +44,12 @@ Public Class DownloadTests
 
     <Test>
     Public Sub CommandCheckOnAndSilenceBringThePrompt()
-        Using Line As New Line("cat >/dev/null"), Master As New Master(), Dialogs As New Dialogs(DialogResult.Cancel)
+        ' The call is answered only after the prompt; that late answer opens no file dialog.
+        Using Line As New Line(Line.ReadOne & "sleep 0.5; printf a; cat >/dev/null"), Master As New Master(), Dialogs As New Dialogs(DialogResult.Cancel)
             Master.Open(Line)
             Master.Click("btnDownloadTextFile")
             Assert.That(PumpUntil(Function() Dialogs.Seen.Count = 1), Iz.True)
-            Pump(300)
+            Pump(1000)
             Assert.That(Dialogs.Seen, Iz.EqualTo({"No Response.: No response from controller. Continue download?"}))
         End Using
     End Sub
