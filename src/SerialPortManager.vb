@@ -720,21 +720,27 @@ Public Class SerialPortManager
                 ReadEWH.WaitOne()
             Else
 
-                Dim BytesInBuffer As Integer = SP.BytesToRead
+                ' ClosePort and OpenPort set one of the two flags before closing the port and do not
+                ' wait for this thread, so the port may close during a pass. The error that follows
+                ' then only ends the pass.
+                Try
+                    Dim BytesInBuffer As Integer = SP.BytesToRead
 
-                If BytesInBuffer > 0 Then
-                    ' The upper bound is one less than the count, so 3 waiting bytes give
-                    ' InBuffer(0) to InBuffer(2).
-                    Dim InBuffer(BytesInBuffer - 1) As Byte
-                    SP.Read(InBuffer, 0, BytesInBuffer)
+                    If BytesInBuffer > 0 Then
+                        ' The upper bound is one less than the count, so 3 waiting bytes give
+                        ' InBuffer(0) to InBuffer(2).
+                        Dim InBuffer(BytesInBuffer - 1) As Byte
+                        SP.Read(InBuffer, 0, BytesInBuffer)
 
-                    ' BitConverter gives "0A-FF-10", and replacing the dashes yields "0A FF 10",
-                    ' the form that is shown and published.
-                    Dim Data As String = BitConverter.ToString(InBuffer).Replace("-"c, " "c)
+                        ' BitConverter gives "0A-FF-10", and replacing the dashes yields "0A FF 10",
+                        ' the form that is shown and published.
+                        Dim Data As String = BitConverter.ToString(InBuffer).Replace("-"c, " "c)
 
-                    DelegateReadDataNow(Data)
+                        DelegateReadDataNow(Data)
 
-                End If
+                    End If
+                Catch ex As Exception When RestReadThread OrElse Not PortIsOpen
+                End Try
 
             End If
 

@@ -38,8 +38,9 @@ Partial Public Class SerialPortMaster : Inherits ControllerManager
     End Sub
 
     Private Sub rtbMsgDisplay_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles rtbMsgDisplay.MouseWheel
-        ' Subtracting the negated delta adds it, so a delta of 120 raises Y by 120.
-        Dim scrollPos As New Point(AutoScrollPosition.X, AutoScrollPosition.Y - (-e.Delta))
+        ' AutoScrollPosition reads negative and is set positive, so the sign is turned first; a
+        ' delta of 120 (wheel up) scrolls 120 pixels up.
+        Dim scrollPos As New Point(-AutoScrollPosition.X, -AutoScrollPosition.Y - e.Delta)
         AutoScrollPosition = scrollPos
     End Sub
 
