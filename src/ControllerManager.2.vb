@@ -36,8 +36,9 @@ Partial Public Class ControllerManager : Inherits ManualCommanDCManager
         ' Clear the buffer before sending so that an earlier reply cannot satisfy this call.
         _ReceivedData = String.Empty
         _RecordReceivedData = True
-        ' Callers that set the lock before calling this find it cleared on return, because the
-        ' lock is always released at the end.
+        ' A caller that set the lock before calling this finds it still set on return; otherwise
+        ' the lock is released at the end.
+        Dim callerLock As Boolean = _LockControls
         _LockControls = True
         PublishLockControlsNow(_LockControls)
         _QueryResults = String.Empty
@@ -75,7 +76,7 @@ Partial Public Class ControllerManager : Inherits ManualCommanDCManager
             End Select
         Next
         _RecordReceivedData = False
-        _LockControls = False
+        _LockControls = callerLock
         PublishLockControlsNow(_LockControls)
         ' Both commands report success by the I-am-here marker alone. A query can return True
         ' while _QueryResults is still empty because the complete marker never came.

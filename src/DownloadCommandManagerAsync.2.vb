@@ -35,7 +35,7 @@ Partial Public Class DownloadCommandManagerAsync
             If _VerifyCommand Then
                 Got79 = Await CheckFor79()
                 ' The order matters: a user stop wins over a 6e reply, which wins over a missing
-                ' 79.
+                ' 79, with or without a 61.
                 If _TerminateDownload Then
                     'Terminated Download
                     StartRecordingDataNow(False)
@@ -55,7 +55,7 @@ Partial Public Class DownloadCommandManagerAsync
                     DisplayMessageNow(definitestartmessagebuilder.ToString, MessageClass.MessageTypes.Warning)
                     LockControlsNow(False)
                     Exit Sub
-                ElseIf Got61 Then
+                Else
                     If Not Got79 Then
                         StartRecordingDataNow(False)
                         SendFeedbackNow(String.Empty)

@@ -168,8 +168,8 @@ Public Class DownloadCommandManagerAsync
     End Function
 
     ''' <summary>
-    ''' Returns True as soon as 79 appears and False on timeout. Recording is turned off only on
-    ''' the True path.
+    ''' Returns True as soon as 79 appears and False on timeout. Recording is turned off on both
+    ''' paths.
     ''' </summary>
     Private Async Function CheckFor79() As Task(Of Boolean)
 
@@ -207,6 +207,8 @@ Public Class DownloadCommandManagerAsync
         Next
 
         DisplayMessageNow(LanguageClass.Translate("No 79 detected"))
+
+        StartRecordingDataNow(False)
 
         Return False
 

@@ -130,11 +130,11 @@ Partial Public Class ManualCommanDCManager
         Dim aChar As Char
         Dim aString As String = String.Empty
 
-        aString = Me.cbxManualCommand.Text
+        aString = aCommand
 
         If Not Characters Then
             'strip non hexadecimal characters
-            For Each aChar In Me.cbxManualCommand.Text
+            For Each aChar In aString
                 ' Any character outside 0-9, A-F or a-f rejects the whole command. Nothing is
                 ' written or saved, and GotBadCommand is raised with True. Empty text has no
                 ' characters to reject, so it passes this check.
@@ -159,8 +159,11 @@ Partial Public Class ManualCommanDCManager
         ' was actually sent.
         GotBadCommandNow(False)
 
-        ' Only the entry at index 1 is overwritten, so the stored list keeps its length.
-        v.ManualCommands(1) = aString
+        ' Only the last entry is overwritten, so the stored list keeps its length. The list is
+        ' written back, so the default list is stored too.
+        Dim savedCommands() As String = v.ManualCommands
+        savedCommands(savedCommands.Count - 1) = aString
+        v.ManualCommands = savedCommands
 
         v.Save()
 
