@@ -103,11 +103,13 @@ Partial Public Class ControllerManager : Inherits ManualCommanDCManager
         End If
         Dim textSize As Size = TextRenderer.MeasureText(_QueryResults, lblQMessage.Font)
         ' The 6-pixel margin leaves room for the label's padding. Text that would not fit at the
-        ' current size is shown in 8 pt.
+        ' current size is shown in 8 pt. A font is made only when the size changes.
         If textSize.Width >= lblQMessage.Width - 6 Then
-            Dim smallFont As New Font("Segoe UI", 8.0F)
-            lblQMessage.Font = smallFont
-        Else
+            If lblQMessage.Font.Size <> 8.0F Then
+                Dim smallFont As New Font("Segoe UI", 8.0F)
+                lblQMessage.Font = smallFont
+            End If
+        ElseIf lblQMessage.Font.Size <> 9.0F Then
             Dim normalFont As New Font("Segoe UI", 9.0F)
             lblQMessage.Font = normalFont
         End If

@@ -226,11 +226,12 @@ Partial Public Class ControllerManager
                     Dim lblLength As Integer = lblQMessage.Width - 6 'Borders are 3 pixels wide all around.
                     ' Label width minus 6 allows for 3-pixel borders. At the designer width of 110
                     ' pixels, text 104 pixels or wider is drawn at 8 pt, otherwise at 9 pt.
+                    ' Each size is made once and reused by later replies.
                     If TextRenderer.MeasureText(QueryResults, lblQMessage.Font).Width >= lblLength Then
-                        Dim FontSmall As New Drawing.Font("Segoe UI", 8)
+                        Static FontSmall As New Drawing.Font("Segoe UI", 8)
                         lblQMessage.Font = FontSmall
                     Else
-                        Dim FontLarge As New Drawing.Font("Segoe UI", 9)
+                        Static FontLarge As New Drawing.Font("Segoe UI", 9)
                         lblQMessage.Font = FontLarge
                     End If
                     'Display results.

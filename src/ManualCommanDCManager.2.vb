@@ -25,14 +25,8 @@ Partial Public Class ManualCommanDCManager
                 End If
                 cbxManualCommand.Items.Add(cbxManualCommand.Text)
                 cbxManualCommand.SelectedIndex = cbxManualCommand.Items.Count - 1
-                ' Grows the saved array to match the list length; it is never shrunk here.
-                If cbxManualCommand.SelectedIndex >= AppSettings.ManualCommands.Count Then
-                    With AppSettings
-                        ReDim Preserve .ManualCommands(cbxManualCommand.SelectedIndex)
-                    End With
-                End If
-                ' The new text is written to the last saved slot.
-                AppSettings.ManualCommands(AppSettings.ManualCommands.Count - 1) = cbxManualCommand.Text
+                ' The saved commands are the list as it now stands, so the oldest entry leaves them too.
+                AppSettings.ManualCommands = cbxManualCommand.Items.Cast(Of String).ToArray
                 AppSettings.Save()
             End If
             Await SendManualCommand(cbxManualCommand.Text, False)

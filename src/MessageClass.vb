@@ -103,8 +103,9 @@ Public Class MessageClass
             If myRtb.IsDisposed Then Exit Sub
             ' Colour and style are set before appending so the appended text takes them.
             myRtb.SelectionColor = FC
-            ' Keeps the current font family and size, replacing only the style.
-            myRtb.SelectionFont = New Font(myRtb.SelectionFont, FS)
+            ' Keeps the current font family and size, replacing only the style; a font is made
+            ' only when the style changes.
+            If myRtb.SelectionFont.Style <> FS Then myRtb.SelectionFont = New Font(myRtb.SelectionFont, FS)
             myRtb.AppendText(txt)
         End If
     End Sub

@@ -123,7 +123,8 @@ Public Class SerialPortManager
                         .Append(" at ").Append(Date.Now).AppendLine()
                 End With
             Catch ex As Exception
-
+                ' A handshake the port refuses is shown, and the port keeps the one it had.
+                DisplayMessage(ControlChars.CrLf & ex.Message & ControlChars.CrLf, MessageClass.MessageTypes.Error)
             End Try
 
 
