@@ -5,7 +5,7 @@ Imports System.Text
 <DisplayName("Controller Manager")>
 <Description("A manager for sending common commands for SmartSwitch controller by the serial port.")>
 <ToolboxBitmap(GetType(ControllerManager), "SerialPort.bmp")>
-Partial Public Class ControllerManager : Inherits ManualCommanDCManager
+Partial Public Class ControllerManager : Inherits ManualCommandManagerAsync
 
     Private Async Sub btnCall_Click(sender As Object, e As EventArgs)
         ' The handlers are Async Sub, so a second click during an await would start an overlapping

@@ -214,11 +214,11 @@ Partial Public Class ControllerManager
                 If ControllerHere AndAlso RecordedInput.LastIndexOf(_COMMANDCOMPLETE) > RecordedInput.IndexOf(_IAMHERE) Then
                     'Find the hex string that is in between "..\x02 = 61.." and "..\x02 = 79".
                     Dim StartIndex As Integer = RecordedInput.IndexOf(_IAMHERE) + _IAMHERE.Count
-                    ' StopIndex is a length, not an end index. For "61ABCD79", StartIndex is 0 + 2
-                    ' = 2 and StopIndex is 6 - 2 = 4, so "ABCD" is passed to Hex2Ascii2. The reply
-                    ' ends with the last "79", so a "61" or "79" in the text itself is kept.
-                    Dim StopIndex As Integer = RecordedInput.LastIndexOf(_COMMANDCOMPLETE) - StartIndex
-                    QueryResults = Hex2Ascii2(RecordedInput.Substring(StartIndex, StopIndex))
+                    ' For "61ABCD79", StartIndex is 0 + 2 = 2 and ResultLength is 6 - 2 = 4, so
+                    ' "ABCD" is passed to Hex2Ascii2. The reply ends with the last "79", so a "61"
+                    ' or "79" in the text itself is kept.
+                    Dim ResultLength As Integer = RecordedInput.LastIndexOf(_COMMANDCOMPLETE) - StartIndex
+                    QueryResults = Hex2Ascii2(RecordedInput.Substring(StartIndex, ResultLength))
                     'Reset recorded input.
                     RecordedInput = String.Empty
 
@@ -996,8 +996,8 @@ Partial Public Class ControllerManager
         'Make the new list.
         Dim NewCommandString As New List(Of String)
         Dim Counter As Integer = 1
-        Dim Slip As String = String.Empty
-        Dim NoSay As Boolean = False
+        Dim RowCommand As String = String.Empty
+        Dim SkipRest As Boolean = False
 
         ' For Each walks the 1-based 2D array row by row, with the column index changing fastest.
         ' Counter therefore counts columns, and reaching ub (the column count) ends a row. Each
@@ -1007,24 +1007,24 @@ Partial Public Class ControllerManager
 
             If Not IsNothing(item) Then
                 ' Once a cell contains ";", RAW DATA or CHARACTER, that cell and the rest of its
-                ' row are skipped. Cells earlier in the same row stay in Slip. NoSay is only reset
-                ' at the end of the row.
-                If item.ToString.Contains(";") Then NoSay = True
-                If item.ToString.Contains(_RAWDATA) Then NoSay = True
-                If item.ToString.Contains(_CHARACTER) Then NoSay = True
+                ' row are skipped. Cells earlier in the same row stay in RowCommand. SkipRest is
+                ' only reset at the end of the row.
+                If item.ToString.Contains(";") Then SkipRest = True
+                If item.ToString.Contains(_RAWDATA) Then SkipRest = True
+                If item.ToString.Contains(_CHARACTER) Then SkipRest = True
                 ' Cells are turned into text with ToString, so a numeric cell gives its number's
                 ' default text. A cell holding the number 1 yields "1", not "01".
-                If Not NoSay Then Slip += item.ToString
+                If Not SkipRest Then RowCommand += item.ToString
             End If
 
             ' A row that ends up empty, such as the RAW DATA header row, adds nothing to the list.
             If Counter = ub Then
 
                 'Quit when you reach the last cell.
-                If Not String.IsNullOrEmpty(Slip) Then NewCommandString.Add(Slip)
-                'Reset slip.
-                NoSay = False
-                Slip = String.Empty
+                If Not String.IsNullOrEmpty(RowCommand) Then NewCommandString.Add(RowCommand)
+                'Reset the row command.
+                SkipRest = False
+                RowCommand = String.Empty
                 'Reset
                 Counter = 1
 

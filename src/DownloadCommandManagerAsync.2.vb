@@ -40,29 +40,29 @@ Partial Public Class DownloadCommandManagerAsync
                     'Terminated Download
                     StartRecordingDataNow(False)
                     SendFeedbackNow(String.Empty)
-                    Dim definitestarttime As Date = DateTime.Now
-                    Dim definitestartmessagebuilder As New StringBuilder()
-                    definitestartmessagebuilder.AppendLine.Append("Download terminated by user at ").Append(definitestarttime).AppendLine(".")
-                    DisplayMessageNow(definitestartmessagebuilder.ToString, MessageClass.MessageTypes.Warning)
+                    Dim downloadstoptime As Date = DateTime.Now
+                    Dim downloadstopmessagebuilder As New StringBuilder()
+                    downloadstopmessagebuilder.AppendLine.Append("Download terminated by user at ").Append(downloadstoptime).AppendLine(".")
+                    DisplayMessageNow(downloadstopmessagebuilder.ToString, MessageClass.MessageTypes.Warning)
                     LockControlsNow(False)
                     Exit Sub
                 ElseIf Got6e Then
                     StartRecordingDataNow(False)
                     SendFeedbackNow(String.Empty)
-                    Dim definitestarttime As Date = DateTime.Now
-                    Dim definitestartmessagebuilder As New StringBuilder()
-                    definitestartmessagebuilder.AppendLine.Append("Response 6e received.").Append(" Download terminated at ").Append(definitestarttime).AppendLine(".")
-                    DisplayMessageNow(definitestartmessagebuilder.ToString, MessageClass.MessageTypes.Warning)
+                    Dim downloadstoptime As Date = DateTime.Now
+                    Dim downloadstopmessagebuilder As New StringBuilder()
+                    downloadstopmessagebuilder.AppendLine.Append("Response 6e received.").Append(" Download terminated at ").Append(downloadstoptime).AppendLine(".")
+                    DisplayMessageNow(downloadstopmessagebuilder.ToString, MessageClass.MessageTypes.Warning)
                     LockControlsNow(False)
                     Exit Sub
                 Else
                     If Not Got79 Then
                         StartRecordingDataNow(False)
                         SendFeedbackNow(String.Empty)
-                        Dim definitestarttime As Date = DateTime.Now
-                        Dim definitestartmessagebuilder As New StringBuilder()
-                        definitestartmessagebuilder.AppendLine.Append("Response 79 not received.").Append(" Download terminated at ").Append(definitestarttime).AppendLine(".")
-                        DisplayMessageNow(definitestartmessagebuilder.ToString, MessageClass.MessageTypes.Warning)
+                        Dim downloadstoptime As Date = DateTime.Now
+                        Dim downloadstopmessagebuilder As New StringBuilder()
+                        downloadstopmessagebuilder.AppendLine.Append("Response 79 not received.").Append(" Download terminated at ").Append(downloadstoptime).AppendLine(".")
+                        DisplayMessageNow(downloadstopmessagebuilder.ToString, MessageClass.MessageTypes.Warning)
                         LockControlsNow(False)
                         Exit Sub
                     End If

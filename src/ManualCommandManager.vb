@@ -12,7 +12,7 @@ System.ComponentModel.ToolboxItem(True), _
 Partial Public Class ManualCommandManager
     Inherits SerialPortManager
 
-    Protected b As MySettingsManual = New MySettingsManual
+    Protected ManualSettings As MySettingsManual = New MySettingsManual
 
     Public Event GotBadCommand(ByVal sender As Object, ByVal e As BadCommandEventArgs)
 
@@ -32,8 +32,8 @@ Partial Public Class ManualCommandManager
         MyBase.OnLoad(e)
         ' The getter never returns Nothing, supplying {"01"} when nothing is saved; the last entry
         ' is selected as the most recent.
-        If Not IsNothing(b.ManualCommands(0)) Then
-            cbxManualCommand.Items.AddRange(b.ManualCommands)
+        If Not IsNothing(ManualSettings.ManualCommands(0)) Then
+            cbxManualCommand.Items.AddRange(ManualSettings.ManualCommands)
             cbxManualCommand.SelectedIndex = cbxManualCommand.Items.Count - 1
         End If
     End Sub
@@ -50,8 +50,8 @@ Partial Public Class ManualCommandManager
             cbxManualCommand.Items.Add(NewCommand)
             cbxManualCommand.SelectedIndex = cbxManualCommand.Items.Count - 1
             ' The saved history is the list as it now stands, so the oldest entry leaves it too.
-            b.ManualCommands = cbxManualCommand.Items.Cast(Of String).ToArray
-            b.Save()
+            ManualSettings.ManualCommands = cbxManualCommand.Items.Cast(Of String).ToArray
+            ManualSettings.Save()
         End If
         ' A repeated command is sent but not moved in the list; this button always sends as hex.
         SendManualCommand(cbxManualCommand.Text, False)

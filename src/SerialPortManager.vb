@@ -20,7 +20,7 @@ Public Class SerialPortManager
     Private Const _TransOffMsg As String = "Select to display transmitted image data."
     Private Const _TransOnMsg As String = "Transmitted image data is displayed."
 
-    Protected i As New MySettings
+    Protected PortSettings As New MySettings
     Protected WithEvents SP As New System.IO.Ports.SerialPort
     Protected WithEvents MC As MessageClass
 
@@ -255,7 +255,7 @@ Public Class SerialPortManager
 
         ' Must be set before any setting is read, so each instance, keyed by its Name, keeps its
         ' own stored values.
-        i.SettingsKey = Me.Name
+        PortSettings.SettingsKey = Me.Name
 
 
         ' Must run first because DisplayMessage calls MC, which is created here.
@@ -287,16 +287,16 @@ Public Class SerialPortManager
                 cbxBaudRate.Items.Add(BR)
             Next
 
-            Dim SBR As Integer = i.SelectedBaudRate
+            Dim SBR As Integer = PortSettings.SelectedBaudRate
 
             ' A first run starts at index 2 (57600) and records NotFirstTime, so later loads use
             ' the stored index.
-            If i.FirstTime = FirstTimes.FirstTime Then
-                i.FirstTime = FirstTimes.NotFirstTime
+            If PortSettings.FirstTime = FirstTimes.FirstTime Then
+                PortSettings.FirstTime = FirstTimes.NotFirstTime
                 CurrentBaudRate = 2
                 cbxBaudRate.SelectedIndex = 2
-                i.SelectedBaudRate = 2
-                i.Save()
+                PortSettings.SelectedBaudRate = 2
+                PortSettings.Save()
             Else
                 CurrentBaudRate = SBR
                 ' A stored value outside the list falls back to index 2. This also catches a rate
@@ -305,8 +305,8 @@ Public Class SerialPortManager
                     cbxBaudRate.SelectedIndex = SBR
                 Else
                     cbxBaudRate.SelectedIndex = 2
-                    i.SelectedBaudRate = 2
-                    i.Save()
+                    PortSettings.SelectedBaudRate = 2
+                    PortSettings.Save()
                 End If
 
             End If
@@ -319,8 +319,8 @@ Public Class SerialPortManager
             cbxBaudRate.SelectedIndex = 0
             ' Stores the rate, not an index, under the setting that the unlocked path reads as an
             ' index.
-            i.SelectedBaudRate = CurrentBaudRate
-            i.Save()
+            PortSettings.SelectedBaudRate = CurrentBaudRate
+            PortSettings.Save()
         End If
 
         AddHandler cbxBaudRate.SelectedIndexChanged, AddressOf cbxBaudRate_SelectedIndexChanged
@@ -377,18 +377,17 @@ Public Class SerialPortManager
 
             RemoveHandler cbxPorts.SelectedIndexChanged, AddressOf cbxPorts_SelectedIndexChanged
 
-            ' This local hides the SP field, so the port itself is reached as Me.SP below.
-            Dim SP As Integer = i.SelectedPort
+            Dim SavedPort As Integer = PortSettings.SelectedPort
 
             ' Only the index is saved, so if the port list changes, the same index can pick a
             ' different port.
-            If SP < cbxPorts.Items.Count And SP >= 0 Then
-                cbxPorts.SelectedIndex = SP
+            If SavedPort < cbxPorts.Items.Count And SavedPort >= 0 Then
+                cbxPorts.SelectedIndex = SavedPort
             Else
                 cbxPorts.SelectedIndex = 0
             End If
 
-            Me.SP.PortName = cbxPorts.Text
+            SP.PortName = cbxPorts.Text
 
             AddHandler cbxPorts.SelectedIndexChanged, AddressOf cbxPorts_SelectedIndexChanged
 
@@ -627,8 +626,8 @@ Public Class SerialPortManager
         If _LockControls Then Exit Sub
 
         SP.PortName = cbxPorts.Text
-        i.SelectedPort = cbxPorts.SelectedIndex
-        i.Save()
+        PortSettings.SelectedPort = cbxPorts.SelectedIndex
+        PortSettings.Save()
         UpdateFormInfo()
     End Sub
 
@@ -648,8 +647,8 @@ Public Class SerialPortManager
             UpdateFormInfo()
         End If
 
-        i.SelectedBaudRate = cbxBaudRate.SelectedIndex
-        i.Save()
+        PortSettings.SelectedBaudRate = cbxBaudRate.SelectedIndex
+        PortSettings.Save()
         CurrentBaudRate = cbxBaudRate.SelectedIndex
 
     End Sub
@@ -827,8 +826,7 @@ Public Class SerialPortManager
             If IsDisposed Then Exit Sub
 
             Dim OutgoingMessage As String = String.Empty
-            ' Each byte becomes two uppercase hex digits and a space, so 10 gives "0A ". The loop
-            ' variable i hides the settings field i here.
+            ' Each byte becomes two uppercase hex digits and a space, so 10 gives "0A ".
             For i As Integer = 0 To OutgoingData.GetUpperBound(0)
                 OutgoingMessage = Convert.ToString(OutgoingData(i), 16) _
                     .ToUpper.PadLeft(2, "0"c) _

@@ -5,9 +5,9 @@ Imports System.Threading.Tasks
 
 <DisplayName("Manual Command Manager"),
  Description("A manager for sending manual commands to the Serial Port Manager."),
- ToolboxBitmap(GetType(ManualCommanDCManager), "SerialPort.bmp"),
+ ToolboxBitmap(GetType(ManualCommandManagerAsync), "SerialPort.bmp"),
 ToolboxItem(True)>
-Partial Public Class ManualCommanDCManager
+Partial Public Class ManualCommandManagerAsync
 
     Inherits SerialPortManager
 
@@ -26,8 +26,8 @@ Partial Public Class ManualCommanDCManager
                 cbxManualCommand.Items.Add(cbxManualCommand.Text)
                 cbxManualCommand.SelectedIndex = cbxManualCommand.Items.Count - 1
                 ' The saved commands are the list as it now stands, so the oldest entry leaves them too.
-                AppSettings.ManualCommands = cbxManualCommand.Items.Cast(Of String).ToArray
-                AppSettings.Save()
+                ManualSettings.ManualCommands = cbxManualCommand.Items.Cast(Of String).ToArray
+                ManualSettings.Save()
             End If
             Await SendManualCommand(cbxManualCommand.Text, False)
         End If

@@ -4,8 +4,8 @@ Imports System.Drawing.Design
 Imports System.ComponentModel
 
 
-<DisplayName("Manual Command Manager"), Description("A manager for sending manual commands to the Serial Port Manager."), ToolboxBitmap(GetType(ManualCommanDCManager), "SerialPort.bmp")> <ToolboxItem(True)>
-Partial Public Class ManualCommanDCManager
+<DisplayName("Manual Command Manager"), Description("A manager for sending manual commands to the Serial Port Manager."), ToolboxBitmap(GetType(ManualCommandManagerAsync), "SerialPort.bmp")> <ToolboxItem(True)>
+Partial Public Class ManualCommandManagerAsync
     Inherits SerialPortManager
 
 #Region " Form Properties "
@@ -34,7 +34,7 @@ Partial Public Class ManualCommanDCManager
 
 #End Region
 
-    Protected v As New MySettingsManual
+    Protected ManualSettings As New MySettingsManual
 
 #Region " Object Events for Manual Command Manager "
 
@@ -95,8 +95,8 @@ Partial Public Class ManualCommanDCManager
         MyBase.OnLoad(e)
         ' Only the first entry is checked for Nothing. Empty later entries are still added as
         ' items.
-        If Not IsNothing(v.ManualCommands(0)) Then
-            Me.cbxManualCommand.Items.AddRange(v.ManualCommands)
+        If Not IsNothing(ManualSettings.ManualCommands(0)) Then
+            Me.cbxManualCommand.Items.AddRange(ManualSettings.ManualCommands)
             ' The last item is selected, so the box starts on the final stored command.
             Me.cbxManualCommand.SelectedIndex = Me.cbxManualCommand.Items.Count - 1
         End If
@@ -109,11 +109,11 @@ Partial Public Class ManualCommanDCManager
 
         ' Entry 0 is kept. Later entries become empty strings rather than being removed, so the
         ' array length stays the same.
-        For i As Integer = 1 To v.ManualCommands.Count - 1
-            v.ManualCommands(i) = String.Empty
+        For i As Integer = 1 To ManualSettings.ManualCommands.Count - 1
+            ManualSettings.ManualCommands(i) = String.Empty
         Next
 
-        v.Save()
+        ManualSettings.Save()
 
     End Sub
 
@@ -161,11 +161,11 @@ Partial Public Class ManualCommanDCManager
 
         ' Only the last entry is overwritten, so the stored list keeps its length. The list is
         ' written back, so the default list is stored too.
-        Dim savedCommands() As String = v.ManualCommands
+        Dim savedCommands() As String = ManualSettings.ManualCommands
         savedCommands(savedCommands.Count - 1) = aString
-        v.ManualCommands = savedCommands
+        ManualSettings.ManualCommands = savedCommands
 
-        v.Save()
+        ManualSettings.Save()
 
     End Function
 

@@ -1,4 +1,4 @@
-Partial Class ManualCommanDCManager
+Partial Class ManualCommandManagerAsync
     Inherits SerialPortManager
 
     Friend WithEvents btnClear As System.Windows.Forms.ToolStripButton
