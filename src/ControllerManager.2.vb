@@ -106,12 +106,10 @@ Partial Public Class ControllerManager : Inherits ManualCommandManagerAsync
         ' current size is shown in 8 pt. A font is made only when the size changes.
         If textSize.Width >= lblQMessage.Width - 6 Then
             If lblQMessage.Font.Size <> 8.0F Then
-                Dim smallFont As New Font("Segoe UI", 8.0F)
-                lblQMessage.Font = smallFont
+                lblQMessage.Font = New Font("Segoe UI", 8.0F)
             End If
         ElseIf lblQMessage.Font.Size <> 9.0F Then
-            Dim normalFont As New Font("Segoe UI", 9.0F)
-            lblQMessage.Font = normalFont
+            lblQMessage.Font = New Font("Segoe UI", 9.0F)
         End If
         lblQMessage.Text = _QueryResults
     End Sub

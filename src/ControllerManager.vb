@@ -840,13 +840,12 @@ Partial Public Class ControllerManager
         If LineData = String.Empty Then Return String.Empty
         'Strip out everything after the comment sign ";"
         Dim StrippedData As String = LineData
-        ' IndexOfAny with a single character finds the first ";", just as IndexOf would.
-        If StrippedData.IndexOfAny(New Char() {Convert.ToChar(";")}) > -1 Then StrippedData = StrippedData.Substring(0, StrippedData.IndexOfAny(New Char() {Convert.ToChar(";")}))
+        If StrippedData.IndexOf(";"c) > -1 Then StrippedData = StrippedData.Substring(0, StrippedData.IndexOf(";"c))
         'See if you still has a command.
         If StrippedData = String.Empty Then Return String.Empty
 
         'You may remove spaces from the data.
-        StrippedData = StrippedData.Replace(Convert.ToChar(" "), "")
+        StrippedData = StrippedData.Replace(" ", "")
         'You may remove tabstops from the data. 
         StrippedData = StrippedData.Replace(vbTab, "")
         Return StrippedData
@@ -1096,16 +1095,14 @@ Partial Public Class ControllerManager
                 If CheckString2.Equals(_CHARACTER) Then _IsCharacters = True
             End If
 
-            Dim xlRange As Microsoft.Office.Interop.Excel.Range = Nothing
             ' The last-used cell sets the bounds of a block anchored at A1. Blank leading rows and
             ' columns are included and read as Nothing.
-            xlRange = ExcelWs.Cells.SpecialCells(Microsoft.Office.Interop.Excel.XlCellType.xlCellTypeLastCell)
+            Dim xlRange As Microsoft.Office.Interop.Excel.Range = ExcelWs.Cells.SpecialCells(Microsoft.Office.Interop.Excel.XlCellType.xlCellTypeLastCell)
             CountR = xlRange.Row
             CountC = xlRange.Column
             Runtime.InteropServices.Marshal.ReleaseComObject(xlRange)
 
-            Dim xlRange2 As Microsoft.Office.Interop.Excel.Range = Nothing
-            xlRange2 = ExcelWs.Cells(1, 1).Resize(CountR, CountC)
+            Dim xlRange2 As Microsoft.Office.Interop.Excel.Range = ExcelWs.Cells(1, 1).Resize(CountR, CountC)
             'Push cell information into list.
             Dim xlItems As Object(,) = xlRange2.Value()
             ' Each Range is released as soon as its values have been copied out.

@@ -22,10 +22,9 @@ Public Class DownloadCommandManager
     ' Download commands.
     Private Commands As List(Of String)
     ''' <summary>
-    ''' Used as a number. It is -1 before the first command and equals Commands.Count once all
-    ''' commands are sent.
+    ''' It is -1 before the first command and equals Commands.Count once all commands are sent.
     ''' </summary>
-    Private CommandIndex As String
+    Private CommandIndex As Integer
     ''' <summary>
     ''' True once a 61 has arrived for the command last sent. It is cleared before each send.
     ''' </summary>
@@ -267,7 +266,7 @@ Public Class DownloadCommandManager
 
             Else
                 ' Send the next command.
-                GoToNextCommandNow(Commands(CInt(CommandIndex)))
+                GoToNextCommandNow(Commands(CommandIndex))
             End If
 
         End If

@@ -29,7 +29,7 @@ Partial Public Class DownloadCommandManagerAsync
             Got6e = False
             Got79 = False
 
-            SendManualCommandNow(Commands.Item(CInt(CommandIndex)))
+            SendManualCommandNow(Commands.Item(CommandIndex))
             CommandIndex += 1
             ' Without verification, commands go out back to back with no wait for replies.
             If _VerifyCommand Then

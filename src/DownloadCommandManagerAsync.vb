@@ -15,7 +15,7 @@ Public Class DownloadCommandManagerAsync
     Const _ERROR_6e As String = "6e"
 
     Private Commands As List(Of String)
-    Private CommandIndex As String
+    Private CommandIndex As Integer
 
     Private Got61 As Boolean = False
     Private Got6e As Boolean = False

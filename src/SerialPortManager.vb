@@ -312,9 +312,9 @@ Public Class SerialPortManager
             End If
 
         Else
-            ' Parse returns the enum value, which converts to the rate itself, such as 57600, and
-            ' the list then holds only that rate.
-            CurrentBaudRate = [Enum].Parse(GetType(BaudRates), _BaudRateLockValue.ToString)
+            ' The enum value converts to the rate itself, such as 57600, and the list then holds
+            ' only that rate.
+            CurrentBaudRate = _BaudRateLockValue
             cbxBaudRate.Items.Add(CurrentBaudRate)
             cbxBaudRate.SelectedIndex = 0
             ' Stores the rate, not an index, under the setting that the unlocked path reads as an
@@ -426,13 +426,12 @@ Public Class SerialPortManager
         SP.Handshake = IO.Ports.Handshake.None
         SP.Parity = IO.Ports.Parity.None
         SP.ReadBufferSize = 18544
-        ' &HFFFFFFFF is the Integer -1, which is SerialPort.InfiniteTimeout, so a read or write
-        ' waits without limit.
-        SP.ReadTimeout = &HFFFFFFFF
+        ' A read or write waits without limit.
+        SP.ReadTimeout = SerialPort.InfiniteTimeout
         SP.RtsEnable = False
         SP.StopBits = IO.Ports.StopBits.One
         SP.WriteBufferSize = 18544
-        SP.WriteTimeout = &HFFFFFFFF
+        SP.WriteTimeout = SerialPort.InfiniteTimeout
 
     End Sub
 
